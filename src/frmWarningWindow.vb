@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 Imports MailBeat.MailBeatShared
-Imports SperryShared
+Imports ElnetoShared
 
 
 Public Class frmWarningWindow

@@ -1,8 +1,8 @@
 Option Strict On
 Option Explicit On
 
-Imports SperryInterfaceEngine
-Imports SperryShared
+Imports ElnetoInterfaceEngine
+Imports ElnetoShared
 
 Namespace MailBeatShared
     ''' <summary>

@@ -1,7 +1,7 @@
 Option Strict On
 Option Explicit On
 
-Imports SperryShared
+Imports ElnetoShared
 Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.Xml

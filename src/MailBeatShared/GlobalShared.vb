@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 Imports Microsoft.Office.Interop
-Imports SperryShared
+Imports ElnetoShared
 Imports System.Runtime.InteropServices
 
 Namespace MailBeatShared
