@@ -173,7 +173,7 @@ Namespace MailBeatShared
         End Function
 
         Private Function PlaySound() As Boolean
-            MsgBox("Not yet implemented")
+            My.Computer.Audio.Play(GetSetting(YSUtil_GetAppTitle(), m_section, m_prefActionPlaySoundFile, ""))
         End Function
 
         Public Function ToXML() As String

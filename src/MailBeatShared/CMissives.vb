@@ -299,7 +299,7 @@ ERROR_HANDLER:
             Dim writer As StreamWriter
 
             WriteToLog("WriteToXMLFile", "Saving to file: " & vbNewLine & xmlContent)
-            fileName = YSUtil_GetAppDataFolder(False) & "MailBeatSettings.xml"
+            fileName = GetSetting(YSUtil_GetAppTitle(), m_section, "FileSettingsLocation", YSUtil_GetAppDataFolder(False) & "MailBeatSettings.xml")
             writer = My.Computer.FileSystem.OpenTextFileWriter(fileName, append)
             writer.Write(xmlContent)
             writer.Flush()
