@@ -95,6 +95,23 @@ Friend Class Harness
         Return True
     End Function
 
+    ''' <summary>Presses Ok on the warning window each time it shows; the list holds the windows
+    ''' seen.</summary>
+    Public Shared Function PressOkOnWarningWindow() As List(Of Form)
+        Dim seen As New List(Of Form)
+        Dim watch As New System.Windows.Forms.Timer With {.Interval = 200}
+        AddHandler watch.Tick, Sub()
+                                   For Each window As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                       If window.Name = "frmWarningWindow" AndAlso window.Visible Then
+                                           seen.Add(window)
+                                           CType(window.Controls("cmdOk"), Button).PerformClick()
+                                       End If
+                                   Next
+                               End Sub
+        watch.Start()
+        Return seen
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Engine.Unload()
         Console.SetOut(m_out)
