@@ -9,7 +9,7 @@ Public Class ActionTests
     <Fact>
     Public Sub WarningWindowShowsTheMissiveAndOkClosesIt()
         Using host As New Harness
-            Dim windows = Harness.PressOkOnWarningWindow()
+            Dim windows = host.PressOkOnWarningWindow()
             Overdue.PerformAction(host.Engine)
 
             Dim window = Assert.Single(windows)
@@ -29,7 +29,7 @@ Public Class ActionTests
             Harness.Setting("ActionMessageTo", "admin@example.com")
             Harness.Setting("ActionMessageSubject", "Backup is quiet")
             Harness.Setting("ActionMessageBody", "Look at the backup server.")
-            Dim windows = Harness.PressOkOnWarningWindow()
+            Dim windows = host.PressOkOnWarningWindow()
             Overdue.PerformAction(host.Engine)
             Harness.PumpUntil(Function() False, 1)
 

@@ -20,6 +20,7 @@ Friend Class Harness
     Public ReadOnly Errors As New StringWriter
     Private ReadOnly m_out As TextWriter = Console.Out
     Private ReadOnly m_err As TextWriter = Console.Error
+    Private ReadOnly watch As New System.Windows.Forms.Timer With {.Interval = 200}
 
     Public Sub New()
         Try
@@ -95,11 +96,10 @@ Friend Class Harness
         Return True
     End Function
 
-    ''' <summary>Presses Ok on the warning window each time it shows; the list holds the windows
-    ''' seen.</summary>
-    Public Shared Function PressOkOnWarningWindow() As List(Of Form)
+    ''' <summary>Presses Ok on the warning window each time it shows, until this harness is
+    ''' disposed; the list holds the windows seen.</summary>
+    Public Function PressOkOnWarningWindow() As List(Of Form)
         Dim seen As New List(Of Form)
-        Dim watch As New System.Windows.Forms.Timer With {.Interval = 200}
         AddHandler watch.Tick, Sub()
                                    For Each window As Form In Application.OpenForms.Cast(Of Form)().ToArray()
                                        If window.Name = "frmWarningWindow" AndAlso window.Visible Then
@@ -113,6 +113,7 @@ Friend Class Harness
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        watch.Dispose()
         Engine.Unload()
         Console.SetOut(m_out)
         Console.SetError(m_err)

@@ -51,7 +51,7 @@ Public Class TimerTests
             Harness.Setting("ActionPlaySoundFile", WriteSound(host.Mailbox))
             Dim lastSent As String = CStr(Now.AddMinutes(-10))
             Harness.WriteMissives(Harness.NewMissive("Backup Server", "MailBeat Missive to backup", 5, lastSent, True))
-            Dim windows = Harness.PressOkOnWarningWindow()
+            Dim windows = host.PressOkOnWarningWindow()
             Assert.True(Tick(host, 1))
 
             Dim warning = "Warning: There has been no response received from Backup Server since " & lastSent & "."
