@@ -315,7 +315,9 @@ ErrorHandler:
                                 oRDOMail = FetchRDOMail(olMailItem)
                                 ' When Redemption has no address entry for the sender, the raw
                                 ' sender address string is compared instead.
-                                If oRDOMail.Sender Is Nothing Then
+                                If oRDOMail Is Nothing Then
+                                    FromAddress = ""
+                                ElseIf oRDOMail.Sender Is Nothing Then
                                     FromAddress = oRDOMail.SenderEmailAddress
                                 Else
                                     olSender = oRDOMail.Sender
@@ -348,6 +350,7 @@ ErrorHandler:
 
                                 If Deleted Then
                                     olMailItem.Delete()
+                                    Exit For
                                 Else
                                     olMailItem.UnRead = False
                                     olMailItem.Save()
@@ -754,7 +757,9 @@ ErrorHandler:
         If OutlookTypeName(olEmail) = "MailItem" Or OutlookTypeName(olEmail) = "PostItem" Then
             If Not ItemIsSigned Then
                 accessor = olEmail.PropertyAccessor
+                On Error Resume Next
                 olFlags = accessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
+                On Error GoTo ErrorHandler
                 WriteToLog("IsItSigned", "Original flag value is: " + CStr(olFlags))
                 If (olFlags And MSGFLAG_READ) Then
                     WriteToLog("IsItSigned", "Encrypted: " + "True")

@@ -107,6 +107,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Private m_file As String
         Private m_body As String = ""
         Private m_saved As Boolean
+        Private m_deleted As Boolean
 
         Public Property DeleteAfterSubmit As Boolean
 
@@ -127,7 +128,9 @@ Namespace Microsoft.Office.Interop.Outlook
             m_saved = True
         End Sub
 
+        ''' <summary>Like Outlook, a deleted item raises when it is read.</summary>
         Friend Function Prop(ByVal name As String) As String
+            If m_deleted Then Throw New InvalidOperationException("The item has been moved or deleted.")
             Dim value As String = Nothing
             Return If(m_properties.TryGetValue(name, value), value, "")
         End Function
@@ -265,6 +268,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Sub Delete()
             System.IO.File.Delete(m_file)
+            m_deleted = True
         End Sub
 
         Private Function NewFile(ByVal folder As String) As String
@@ -294,9 +298,9 @@ Namespace Microsoft.Office.Interop.Outlook
         End Sub
 
         ''' <summary>Answers the security flags property (0x6E010003) from the item's SecurityFlags
-        ''' line, 0 when it has none.</summary>
+        ''' line; like Outlook, raises for a property the item does not have.</summary>
         Public Function GetProperty(ByVal schemaName As String) As Object
-            If Not schemaName.EndsWith("/0x6E010003", StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("The property " & schemaName & " is unknown or cannot be found.")
+            If Not schemaName.EndsWith("/0x6E010003", StringComparison.OrdinalIgnoreCase) OrElse m_item.Prop("SecurityFlags") = "" Then Throw New ArgumentException("The property " & schemaName & " is unknown or cannot be found.")
             Return CInt(Val(m_item.Prop("SecurityFlags")))
         End Function
     End Class

@@ -23,7 +23,8 @@ Public Class IncomingMailTests
     Public Sub DeleteMissivesWantedDeletesCheckInsAndReplies()
         Using host As New Harness
             Harness.Setting("DeleteMissivesWanted", "True")
-            WriteWaitingMissive("Peer")
+            Harness.WriteMissives(Harness.NewMissive("Peer", "MailBeat Missive from office", 60, "12/15/2026 09:00:00", True),
+                                  Harness.NewMissive("Other", "MailBeat Missive to other", 60, "12/15/2026 09:00:00", True))
             Dim checkIn = host.Deliver("SenderName: Peer", "SenderEmailAddress: peer@example.com", "Subject: MailBeat Missive from peer", "", "")
             Dim reply = host.Deliver("SenderName: Peer", "Subject: RE: MailBeat Missive from office", "", "")
 
@@ -61,9 +62,10 @@ Public Class IncomingMailTests
     End Sub
 
     ''' <summary>Not matched by name, the sender is matched by SMTP address through Redemption: a
-    ''' plain mail, one signed by its message class, and one signed by its security flags.</summary>
+    ''' plain mail without security flags, one signed by its message class, and one signed by its
+    ''' security flags.</summary>
     <Theory>
-    <InlineData("IPM.Note", "0")>
+    <InlineData("IPM.Note", "")>
     <InlineData("IPM.Note.SMIME.MultipartSigned", "0")>
     <InlineData("IPM.Note", "2")>
     Public Sub ReplyIsMatchedBySmtpAddress(ByVal messageClass As String, ByVal securityFlags As String)
@@ -72,18 +74,23 @@ Public Class IncomingMailTests
             host.Deliver("SenderName: Peer Machine", "SenderEmailAddress: peer@example.com", "MessageClass: " & messageClass, "SecurityFlags: " & securityFlags, "Subject: RE: MailBeat Missive from office", "", "")
 
             Assert.False(Harness.ReadMissives()(0).WaitingForResponse)
+            Assert.Equal("", host.Errors.ToString())
         End Using
     End Sub
 
+    ''' <summary>An excluded message class has no Redemption copy, so its sender is matched by
+    ''' name only.</summary>
     <Fact>
-    Public Sub ExcludedMessageClassEndsInAnError()
+    Public Sub ExcludedMessageClassIsNotMatchedByAddress()
         Using host As New Harness
             Harness.Setting("FormsList", "IPM.Note.Other; SMIME.MultipartSigned")
-            WriteWaitingMissive("peer@example.com")
+            Harness.WriteMissives(Harness.NewMissive("peer@example.com", "MailBeat Missive from office", 60, "12/15/2026 09:00:00", True),
+                                  Harness.NewMissive("Peer Machine", "MailBeat Missive from office", 60, "12/15/2026 09:00:00", True))
             host.Deliver("SenderName: Peer Machine", "SenderEmailAddress: peer@example.com", "MessageClass: IPM.Note.SMIME.MultipartSigned", "Subject: RE: MailBeat Missive from office", "", "")
 
-            Assert.Matches("MailBeat; Status:Error; [0-9a-f-]{36}; Error .+\r?\nMailBeat; Status:Ready", host.Output.ToString())
+            Assert.Contains("MailBeat; Status:Done", host.Output.ToString())
             Assert.True(Harness.ReadMissives()(0).WaitingForResponse)
+            Assert.False(Harness.ReadMissives()(1).WaitingForResponse)
         End Using
     End Sub
 

@@ -51,6 +51,7 @@ ERROR_HANDLER:
             On Error GoTo ERROR_HANDLER
 
             m_missives.Add(staleEmailRule)
+            Add = True
 
             Exit Function
 ERROR_HANDLER:
@@ -279,7 +280,7 @@ ERROR_HANDLER:
             Next
             contents = contents & "</MailBeatMissives>"
             lineNum = 8
-            WriteToXMLFile(contents)
+            If Not WriteToXMLFile(contents) Then Return False
             Return True
 ERROR_HANDLER:
             YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "MailBeat.Save")

@@ -79,9 +79,9 @@ Module GlobalShared
     Public Function XMLDecode(ByVal expression As String) As String  ' converts Xml-compatable characters back to plain text
         Dim retval As String
         retval = expression
-        retval = Replace(retval, "&amp;", "&")
         retval = Replace(retval, "&lt;", "<")
         retval = Replace(retval, "&gt;", ">")
+        retval = Replace(retval, "&amp;", "&")
         XMLDecode = retval
     End Function
 
