@@ -216,10 +216,10 @@ ErrorHandler:
         Dim FromAddress As String
         Dim oRDOMail As Redemption.RDOMail
         Dim olSender As Redemption.RDOAddressEntry
-        Dim Deleted As Boolean
+        Dim DeleteMissivesWanted As Boolean
         Dim RepliesFromThisMachineWanted As Boolean
         Dim forThisMissive As Boolean
-        Dim awayFromHere As Boolean
+        Dim missiveUpdated As Boolean
         Dim Subject As String
         Dim lineNumber As Integer = 0
         Dim processId As Guid
@@ -266,9 +266,9 @@ ErrorHandler:
                         '           machine to regain the lost connection
                         If ReplyTo(olMailItem) Then
 
-                            Deleted = GetSetting(YSUtil_GetAppTitle(), m_section, "DeleteMissivesWanted", "False")
+                            DeleteMissivesWanted = GetSetting(YSUtil_GetAppTitle(), m_section, "DeleteMissivesWanted", "False")
 
-                            If Deleted Then
+                            If DeleteMissivesWanted Then
                                 olMailItem.Delete()
                             Else
                                 olMailItem.UnRead = False
@@ -290,7 +290,7 @@ ErrorHandler:
                     Info = "Retrieving " + CStr(MissivesToProcess.Count) + " missives"
                     WriteToLog(EventType, Info)
 
-                    awayFromHere = False
+                    missiveUpdated = False
 
                     For Count = 0 To MissivesToProcess.Count - 1
 
@@ -345,10 +345,10 @@ ErrorHandler:
                             If MissiveToProcess.WaitingForResponse Then
                                 MissiveToProcess.WaitingForResponse = False
                                 MissiveToProcess.LastResponseReceived = Now.ToString
-                                awayFromHere = True
-                                Deleted = GetSetting(YSUtil_GetAppTitle(), m_section, "DeleteMissivesWanted", "False")
+                                missiveUpdated = True
+                                DeleteMissivesWanted = GetSetting(YSUtil_GetAppTitle(), m_section, "DeleteMissivesWanted", "False")
 
-                                If Deleted Then
+                                If DeleteMissivesWanted Then
                                     olMailItem.Delete()
                                     Exit For
                                 Else
@@ -363,7 +363,7 @@ ErrorHandler:
                     Next
 
                     ' The missives are saved only when at least one of them was marked answered.
-                    If awayFromHere Then
+                    If missiveUpdated Then
                         MissivesToProcess.Save()
                     End If
 

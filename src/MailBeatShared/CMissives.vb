@@ -47,10 +47,10 @@ ERROR_HANDLER:
         End Property
 
 
-        Public Function Add(ByVal staleEmailRule As CMissive) As Boolean
+        Public Function Add(ByVal missive As CMissive) As Boolean
             On Error GoTo ERROR_HANDLER
 
-            m_missives.Add(staleEmailRule)
+            m_missives.Add(missive)
             Add = True
 
             Exit Function
