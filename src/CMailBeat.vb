@@ -223,11 +223,9 @@ ErrorHandler:
         Dim Subject As String
         Dim lineNumber As Integer = 0
         Dim processId As Guid
-        Dim TypeEvent As String, Info As String, EventType As String
 
         If eventSelector = EventSelectors.EventSelectorType.SelectorItemSend Then
-            TypeEvent = OutlookTypeName(item)
-            If TypeEvent = "MailItem" Then
+            If OutlookTypeName(item) = "MailItem" Then
                 ' The id is an MD5 of the folder, subject, received time and EntryID, so the same
                 ' item always gives the same id. That id pairs this Processing message with the
                 ' later Done or Error message.
@@ -246,9 +244,7 @@ ErrorHandler:
                 lineNumber = 32
                 Subject = olMailItem.Subject
 
-                EventType = "YSItemEvent"
-                Info = "Comparing 'MailBeat Missive' vs '" + Subject + "'"
-                WriteToLog(EventType, Info)
+                WriteToLog("YSItemEvent", "Comparing 'MailBeat Missive' vs '" + Subject + "'")
 
                 ' This case-insensitive prefix is what separates check-ins from other machines,
                 ' which get a reply, from replies to this machine's own missives.
@@ -257,9 +253,7 @@ ErrorHandler:
                     ' The setting is stored as text and converted to Boolean. A value that is
                     ' neither "True" nor "False" raises, and control goes to the ErrorHandler.
                     RepliesFromThisMachineWanted = GetSetting(YSUtil_GetAppTitle(), m_section, "RepliesFromThisMachineWanted", "True")
-                    EventType = "YSItemEvent"
-                    Info = "RepliesFromThisMachineWanted: " + CStr(RepliesFromThisMachineWanted)
-                    WriteToLog(EventType, Info)
+                    WriteToLog("YSItemEvent", "RepliesFromThisMachineWanted: " + CStr(RepliesFromThisMachineWanted))
                     If RepliesFromThisMachineWanted Then
                         '           This item is a reply missive from some other machine.
                         '           Someone replied to it, and we need to reply back from this
@@ -286,9 +280,7 @@ ErrorHandler:
                     MissivesToProcess.Load()
 
                     lineNumber = 4
-                    EventType = "YSItemEvent"
-                    Info = "Retrieving " + CStr(MissivesToProcess.Count) + " missives"
-                    WriteToLog(EventType, Info)
+                    WriteToLog("YSItemEvent", "Retrieving " + CStr(MissivesToProcess.Count) + " missives")
 
                     missiveUpdated = False
 
@@ -297,17 +289,13 @@ ErrorHandler:
                         MissiveToProcess = MissivesToProcess.Item(Count)
                         forThisMissive = False
                         '       Compare the Missive subject to the conversation topic, then the sender of the inbox item
-                        EventType = "YSItemEvent"
-                        Info = "Comparing '" + MissiveToProcess.MissiveSubject + "' vs '" + olMailItem.ConversationTopic + "'"
-                        WriteToLog(EventType, Info)
+                        WriteToLog("YSItemEvent", "Comparing '" + MissiveToProcess.MissiveSubject + "' vs '" + olMailItem.ConversationTopic + "'")
                         Subject = olMailItem.ConversationTopic
                         ' ConversationTopic is used rather than Subject, so prefixes such as "RE:"
                         ' do not stop the reply from matching the subject that was sent.
                         If Subject.StartsWith(MissiveToProcess.MissiveSubject, StringComparison.OrdinalIgnoreCase) Then
                             FromName = olMailItem.SenderName
-                            EventType = "YSItemEvent"
-                            Info = "Comparing sender name '" + MissiveToProcess.MissiveTo + "' vs '" + FromName + "'"
-                            WriteToLog(EventType, Info)
+                            WriteToLog("YSItemEvent", "Comparing sender name '" + MissiveToProcess.MissiveTo + "' vs '" + FromName + "'")
                             If FromName.Equals(MissiveToProcess.MissiveTo, StringComparison.OrdinalIgnoreCase) Then
                                 forThisMissive = True
                             Else
@@ -324,9 +312,7 @@ ErrorHandler:
                                     FromAddress = olSender.SMTPAddress
                                 End If
 
-                                EventType = "YSItemEvent"
-                                Info = "Comparing sender address '" + MissiveToProcess.MissiveTo + "' vs '" + FromAddress + "'"
-                                WriteToLog(EventType, Info)
+                                WriteToLog("YSItemEvent", "Comparing sender address '" + MissiveToProcess.MissiveTo + "' vs '" + FromAddress + "'")
 
                                 If FromAddress.Equals(MissiveToProcess.MissiveTo, StringComparison.OrdinalIgnoreCase) Then forThisMissive = True
                                 olSender = Nothing
@@ -334,9 +320,7 @@ ErrorHandler:
                             End If
                         End If
 
-                        EventType = "YSItemEvent"
-                        Info = "Update missive wanted: " + CStr(forThisMissive)
-                        WriteToLog(EventType, Info)
+                        WriteToLog("YSItemEvent", "Update missive wanted: " + CStr(forThisMissive))
 
                         If forThisMissive Then
                             ' Only a missive still waiting is updated. A second reply to an
