@@ -167,7 +167,7 @@ Namespace MailBeatShared
                 ' Set before ShowDialog, since the form's Load handler copies this text into its
                 ' label.
                 m_frmWarningWindow.MissiveMessage = "Warning: There has been no response received from " & m_missiveTo & " since " & m_lastSent & "."
-                Dim lResult As MsgBoxResult = CType(m_frmWarningWindow.ShowDialog(), MsgBoxResult)
+                m_frmWarningWindow.ShowDialog()
             End If
 
         End Function

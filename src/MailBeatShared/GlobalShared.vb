@@ -60,7 +60,7 @@ Module GlobalShared
         fwi.dwFlags = FLASHW_ALL
         fwi.uCount = 5
         fwi.dwTimeout = 1000
-        Dim result As Integer = FlashWindowEx(fwi)
+        FlashWindowEx(fwi)
     End Sub
 
     ''' <summary>
